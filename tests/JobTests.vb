@@ -214,23 +214,29 @@ Public Class JobTests
         Form = New Form1
         Assert.Equal("Meters.dat", Form.DecodeByteArray(Packed))
         Assert.Equal(Meters, Packed)
+
+        ' "Eagle-Bear" stored as "a", packed from the first commit's Form1: fails when its key, order or header change.
+        Dim Hex As String = "0524222500422020201e202056327300643024204c215400646030056c600550240011034029407162420404400020010a090000284110046640402360011449"
+        Dim Frozen() As Byte = Enumerable.Range(0, 64).Select(Function(i) Convert.ToByte(Hex.Substring(i * 2, 2), 16)).ToArray()
+        Dim Name As String = Nothing
+        AnswerMessageBoxes(Sub() Name = Form.DecodeByteArray(Frozen))
+        Assert.Equal("a", Name)
+        Assert.Equal("Eagle-Bear", Text.Encoding.ASCII.GetString(Frozen))
     End Sub
 
-    <Theory>
-    <InlineData(40, 1)>
-    <InlineData(100, 1)>
-    <InlineData(128, 0)>
-    Public Sub DecodeByteArray_RefusesInvalidFiles(Length As Integer, Fill As Byte)
-        Dim Encoded(Length - 1) As Byte
-        For i As Integer = 0 To Length - 1
-            Encoded(i) = Fill
-        Next
-        Dim Original() As Byte = Encoded
-        Dim Name As String = Nothing
+    <Fact>
+    Public Sub DecodeByteArray_RefusesInvalidFiles()
+        Dim Packed() As Byte = Packer.Pack(MenuSystem, "DeviceSelector.exe")
+        Dim OneByteLonger(Packed.Length) As Byte
+        Packed.CopyTo(OneByteLonger, 0)
         Form = New Form1
-        Assert.Equal({"Error"}, AnswerMessageBoxes(Sub() Name = Form.DecodeByteArray(Encoded)))
-        Assert.Equal("", Name)
-        Assert.Same(Original, Encoded)
+        For Each Encoded As Byte() In {New Byte() {}, OneByteLonger, New Byte(127) {}}
+            Dim Original() As Byte = Encoded
+            Dim Name As String = Nothing
+            Assert.Equal({"Error"}, AnswerMessageBoxes(Sub() Name = Form.DecodeByteArray(Encoded)))
+            Assert.Equal("", Name)
+            Assert.Same(Original, Encoded)
+        Next
     End Sub
 End Class
 
