@@ -189,10 +189,10 @@ Public Class JobTests
         For Each Name As String In Owned
             File.WriteAllText(Path.Combine(EagleBear, Name), Name)
         Next
-        File.WriteAllText(Path.Combine(Updates, "Meters.dat.bak"), "")
+        File.WriteAllText(Path.Combine(Updates, "Meters.bin"), "")
         Assert.Equal(0, RunProgram(Path.Combine(Bin, "TeldaVik.exe"), "/Remove"))
         Assert.All(Owned, Sub(Name) Assert.False(File.Exists(Path.Combine(EagleBear, Name)), Name))
-        Assert.True(File.Exists(Path.Combine(Updates, "Meters.dat.bak")), "a file it does not own was deleted")
+        Assert.True(File.Exists(Path.Combine(Updates, "Meters.bin")), "a file it does not own was deleted")
         Assert.Null(GetAllSettings("DeviceSelector", "Brand"))
 
         SaveSetting("DeviceSelector", "Brand", "WorkingPath", BrandFolder)
