@@ -54,43 +54,43 @@ Public Class Form1
             Do While MyFolder <> ""
                 If Mid(MyFolder, 1, 1) <> "." Then
                     Kill(BrandPath & "\Eagle-Bear\Updates\" & MyFolder)
-                    MyFolder = Dir$()
                 End If
+                MyFolder = Dir$()
             Loop
             MyFolder = Dir(BrandPath & "\Eagle-Bear\Updates\*.txt", FileAttribute.Normal)
             Do While MyFolder <> ""
                 If Mid(MyFolder, 1, 1) <> "." Then
                     Kill(BrandPath & "\Eagle-Bear\Updates\" & MyFolder)
-                    MyFolder = Dir$()
                 End If
+                MyFolder = Dir$()
             Loop
             MyFolder = Dir(BrandPath & "\Eagle-Bear\Updates\*.dat", FileAttribute.Normal)
             Do While MyFolder <> ""
                 If Mid(MyFolder, 1, 1) <> "." Then
                     Kill(BrandPath & "\Eagle-Bear\Updates\" & MyFolder)
-                    MyFolder = Dir$()
                 End If
+                MyFolder = Dir$()
             Loop
             MyFolder = Dir(BrandPath & "\Eagle-Bear\*.exe", FileAttribute.Normal)
             Do While MyFolder <> ""
                 If Mid(MyFolder, 1, 1) <> "." Then
                     Kill(BrandPath & "\Eagle-Bear\" & MyFolder)
-                    MyFolder = Dir$()
                 End If
+                MyFolder = Dir$()
             Loop
             MyFolder = Dir(BrandPath & "\Eagle-Bear\*.txt", FileAttribute.Normal)
             Do While MyFolder <> ""
                 If Mid(MyFolder, 1, 1) <> "." Then
                     Kill(BrandPath & "\Eagle-Bear\" & MyFolder)
-                    MyFolder = Dir$()
                 End If
+                MyFolder = Dir$()
             Loop
             MyFolder = Dir(BrandPath & "\Eagle-Bear\*.ver", FileAttribute.Normal)
             Do While MyFolder <> ""
                 If Mid(MyFolder, 1, 1) <> "." Then
                     Kill(BrandPath & "\Eagle-Bear\" & MyFolder)
-                    MyFolder = Dir$()
                 End If
+                MyFolder = Dir$()
             Loop
             My.Computer.FileSystem.WriteAllText(BrandPath & "\Eagle-Bear\ProdVer_" & ProductVersion & ".Ver", ProductVersion, False)
         End If
@@ -368,17 +368,23 @@ Public Class Form1
             DecodeByteArray = ""
             Exit Function
         End If
-        ReDim CheckArray(WorkingArray(CheckFileType.Length) - 1)
-        Array.ConstrainedCopy(WorkingArray, CheckFileType.Length + 1, CheckArray, 0, WorkingArray(CheckFileType.Length))
-        FileName = Encoding.ASCII.GetString(CheckArray)
-        HeaderLocation = CheckFileType.Length + CheckArray.Length + 1
-        ReDim CheckArray(WorkingArray(HeaderLocation) - 1)
-        Array.ConstrainedCopy(WorkingArray, HeaderLocation + 1, CheckArray, 0, WorkingArray(HeaderLocation))
-        temp = Encoding.ASCII.GetString(CheckArray)
-        HeaderLocation = HeaderLocation + CheckArray.Length + 1
-        ReDim UnencodedFileByte(Val(temp) - 1)
+        Try
+            ReDim CheckArray(WorkingArray(CheckFileType.Length) - 1)
+            Array.ConstrainedCopy(WorkingArray, CheckFileType.Length + 1, CheckArray, 0, WorkingArray(CheckFileType.Length))
+            FileName = Encoding.ASCII.GetString(CheckArray)
+            HeaderLocation = CheckFileType.Length + CheckArray.Length + 1
+            ReDim CheckArray(WorkingArray(HeaderLocation) - 1)
+            Array.ConstrainedCopy(WorkingArray, HeaderLocation + 1, CheckArray, 0, WorkingArray(HeaderLocation))
+            temp = Encoding.ASCII.GetString(CheckArray)
+            HeaderLocation = HeaderLocation + CheckArray.Length + 1
+            ReDim UnencodedFileByte(Val(temp) - 1)
 
-        Array.ConstrainedCopy(WorkingArray, HeaderLocation, UnencodedFileByte, 0, Val(temp))
+            Array.ConstrainedCopy(WorkingArray, HeaderLocation, UnencodedFileByte, 0, Val(temp))
+        Catch ex As Exception
+            MsgBox("File not a valid encoded file", 48, "Error")
+            DecodeByteArray = ""
+            Exit Function
+        End Try
         EncodedFile = UnencodedFileByte
         DecodeByteArray = FileName
     End Function
