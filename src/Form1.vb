@@ -350,12 +350,12 @@ Public Class Form1
         Dim UnencodedFileByte() As Byte
 
         If EncodedFile.Length < 50 Then
-            MsgBox("File not long enough to be valid", 48, "Error")
+            MsgBox("File not long enough to be valid", MsgBoxStyle.Exclamation, "Error")
             DecodeByteArray = ""
             Exit Function
         End If
         If EncodedFile.Length Mod 64 <> 0 Then
-            MsgBox("File not a valid encoded file", 48, "Error")
+            MsgBox("File not a valid encoded file", MsgBoxStyle.Exclamation, "Error")
             DecodeByteArray = ""
             Exit Function
         End If
@@ -364,7 +364,7 @@ Public Class Form1
         ReDim CheckArray(CheckFileType.Length - 1)
         Array.Copy(WorkingArray, CheckArray, CheckFileType.Length)
         If ArrayCompare(CheckArray, CheckFileType) = False Then
-            MsgBox("File not a valid encoded file", 48, "Error")
+            MsgBox("File not a valid encoded file", MsgBoxStyle.Exclamation, "Error")
             DecodeByteArray = ""
             Exit Function
         End If
@@ -381,7 +381,7 @@ Public Class Form1
 
             Array.ConstrainedCopy(WorkingArray, HeaderLocation, UnencodedFileByte, 0, Val(temp))
         Catch ex As Exception
-            MsgBox("File not a valid encoded file", 48, "Error")
+            MsgBox("File not a valid encoded file", MsgBoxStyle.Exclamation, "Error")
             DecodeByteArray = ""
             Exit Function
         End Try
