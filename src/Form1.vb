@@ -189,17 +189,17 @@ Public Class Form1
     Sub LocalInstall()
         Dim FileList(1000) As String
         Dim i, FileCount As Short
-        Dim WorkingDirectory As String
+        Dim FileName As String
 
         If Dir(ProgramPath & "\Programs\DeviceSelector.exe", FileAttribute.Normal) <> "" Then
-            WorkingDirectory = Dir(ProgramPath & "\Programs\*.*", FileAttribute.Normal)
+            FileName = Dir(ProgramPath & "\Programs\*.*", FileAttribute.Normal)
             FileCount = 0
-            Do While WorkingDirectory <> ""
-                If Mid$(WorkingDirectory, 1, 1) <> "." Then
+            Do While FileName <> ""
+                If Mid$(FileName, 1, 1) <> "." Then
                     FileCount += 1
-                    FileList(FileCount) = WorkingDirectory
+                    FileList(FileCount) = FileName
                 End If
-                WorkingDirectory = Dir$()
+                FileName = Dir$()
             Loop
             For i = 1 To FileCount
                 Try
@@ -208,14 +208,14 @@ Public Class Form1
 
                 End Try
             Next
-            WorkingDirectory = Dir(ProgramPath & "\Programs\Updates\*.*", FileAttribute.Normal)
+            FileName = Dir(ProgramPath & "\Programs\Updates\*.*", FileAttribute.Normal)
             FileCount = 0
-            Do While WorkingDirectory <> ""
-                If Mid$(WorkingDirectory, 1, 1) <> "." Then
+            Do While FileName <> ""
+                If Mid$(FileName, 1, 1) <> "." Then
                     FileCount += 1
-                    FileList(FileCount) = WorkingDirectory
+                    FileList(FileCount) = FileName
                 End If
-                WorkingDirectory = Dir$()
+                FileName = Dir$()
             Loop
             For i = 1 To FileCount
                 Try
