@@ -345,7 +345,7 @@ Public Class Form1
         Dim CheckArray() As Byte = Nothing
         Dim HeaderLocation As Long
         Dim FileName As String
-        Dim temp As String
+        Dim FileSize As String
 
         Dim UnencodedFileByte() As Byte
 
@@ -375,11 +375,11 @@ Public Class Form1
             HeaderLocation = CheckFileType.Length + CheckArray.Length + 1
             ReDim CheckArray(WorkingArray(HeaderLocation) - 1)
             Array.ConstrainedCopy(WorkingArray, HeaderLocation + 1, CheckArray, 0, WorkingArray(HeaderLocation))
-            temp = Encoding.ASCII.GetString(CheckArray)
+            FileSize = Encoding.ASCII.GetString(CheckArray)
             HeaderLocation = HeaderLocation + CheckArray.Length + 1
-            ReDim UnencodedFileByte(Val(temp) - 1)
+            ReDim UnencodedFileByte(Val(FileSize) - 1)
 
-            Array.ConstrainedCopy(WorkingArray, HeaderLocation, UnencodedFileByte, 0, Val(temp))
+            Array.ConstrainedCopy(WorkingArray, HeaderLocation, UnencodedFileByte, 0, Val(FileSize))
         Catch ex As Exception
             MsgBox("File not a valid encoded file", MsgBoxStyle.Exclamation, "Error")
             DecodeByteArray = ""
