@@ -133,9 +133,7 @@ Public Class Form1
         ListBox1.Items.Add("Menu System Integrity Check......................")
         Application.DoEvents()
 
-        Dim s As String
-        s = DecodeByteArray(ByteBuf)
-        If s <> "DeviceSelector.exe" Then
+        If DecodeByteArray(ByteBuf) <> "DeviceSelector.exe" Then
             My.Computer.FileSystem.WriteAllBytes(BrandPath & "\Eagle-Bear\DeviceSelector.html", ByteBuf, False)
             Process.Start(BrandPath & "\Eagle-Bear\DeviceSelector.html", 1)
             Me.Focus()
